@@ -304,7 +304,7 @@ Public Class clsArchiveServerHelper
             m_con = m_sql.SimpleConnectToDB(m_con)
             m_command.Connection = m_con
             Dim dwRes As Object = m_command.ExecuteScalar()
-            If IsDBNull(dwRes) Then
+            If dwRes Is Nothing OrElse IsDBNull(dwRes) Then
                 Return -1
             End If
             Return CInt(dwRes)
@@ -325,7 +325,7 @@ Public Class clsArchiveServerHelper
             m_con = m_sql.SimpleConnectToDB(m_con)
             m_command.Connection = m_con
             Dim dwRes As Object = m_command.ExecuteScalar()
-            If IsDBNull(dwRes) Then
+            If dwRes Is Nothing OrElse IsDBNull(dwRes) Then
                 Return -1
             End If
             Return CInt(dwRes)
@@ -542,11 +542,11 @@ Public Class clsArchiveServerHelper
                     daOfflineChannel.Fill(dwAnswer)
                 Case enmSettingTableType.OfflineServiceScheduler_Archive
                     daOfflineServiceScheduler = New SqlDataAdapter(sSQL, m_con)
-                    cmbOfflineServiceScheduler = New SqlCommandBuilder(daOfflineChannel)
+                    cmbOfflineServiceScheduler = New SqlCommandBuilder(daOfflineServiceScheduler)
                     daOfflineServiceScheduler.Fill(dwAnswer)
                 Case enmSettingTableType.OfflineServiceScheduler_Offline
                     daOfflineServiceScheduler = New SqlDataAdapter(sSQL, m_con)
-                    cmbOfflineServiceScheduler = New SqlCommandBuilder(daOfflineChannel)
+                    cmbOfflineServiceScheduler = New SqlCommandBuilder(daOfflineServiceScheduler)
                     daOfflineServiceScheduler.Fill(dwAnswer)
                 Case Else
                     daOfflineRecordServer = New SqlDataAdapter(sSQL, m_con)

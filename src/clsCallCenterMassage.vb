@@ -51,7 +51,8 @@ Public Class clsCallCenterMassage
 
             Try
                 Dim pc As New Globalization.PersianCalendar()
-                sa = (pc.GetYear(Now()) * 100 + pc.GetMonth(Now())) * 100 + pc.GetDayOfMonth(Now())
+                Dim d As New Date(u \ 10000, u \ 100 Mod 100, u Mod 100)
+                sa = (pc.GetYear(d) * 100 + pc.GetMonth(d)) * 100 + pc.GetDayOfMonth(d)
 
                 Return sa
             Catch ex As Exception

@@ -148,7 +148,7 @@ Public Class clsSecurityCartabls
         ' A logging failure is swallowed, so it never turns a saved update into a failure.
         Try
             Dim cPlayed As New clsPlayedLog
-            cPlayed.AddLog(g, False, True, CInt(sAllCArtable), Nothing)
+            cPlayed.AddLog(0, g, False, clsPlayedLog.CallInfoActionType.Cartable)
         Catch ex As Exception
 
         End Try

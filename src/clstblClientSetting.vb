@@ -121,8 +121,8 @@ Public Class clstblClientSetting
     Public Function Save(ByVal iUserId As Integer, ByRef sError As String) As Boolean
         Try
             Me.iUserId = iUserId
-            ' iId is above 0 only after Load has read an existing row. A fresh instance always
-            ' takes the Insert path.
+            ' iId is above 0 once Load has read an existing row or Insert has added one. A fresh
+            ' instance takes the Insert path.
             If iId > 0 Then
                 Return Update(sError)
             Else
@@ -215,6 +215,9 @@ Public Class clstblClientSetting
             ' An empty string is stored as NULL, and Load turns NULL back into an empty string.
             m_command.Parameters.AddWithValue("@chAdvanced", IIf(chAdvanced.Length > 0, chAdvanced, DBNull.Value))
             m_command.ExecuteNonQuery()
+            ' The new row's iId is read back, so the next Save on this instance updates it.
+            m_command.CommandText = "Select MAX(iId) as m FROM [tblClientSetting]"
+            iId = m_command.ExecuteScalar
             Return True
         Catch ex As Exception
             sError = ex.Message
@@ -322,7 +325,7 @@ Public Class clstblClientSetting
             tb.Clear()
             da.Fill(tb)
             ' First load for this user. Default() plus Save inserts a row because iId is still 0,
-            ' but iId is not read back afterwards.
+            ' and Insert reads the new iId back.
             If tb.Rows.Count = 0 Then
                 [Default]()
                 Return Save(iUserId, sError)

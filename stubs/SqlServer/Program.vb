@@ -308,7 +308,8 @@ Module Program
                 decl = reader.GetDataTypeName(i).ToLower
             Catch ex As Exception
             End Try
-            SetKind(c, decl, rows.Select(Function(v) v(i)).Where(Function(v) Not IsDBNull(v)).ToList())
+            Dim ordinal As Integer = i
+            SetKind(c, decl, rows.Select(Function(v) v(ordinal)).Where(Function(v) Not IsDBNull(v)).ToList())
             cols.Add(c)
         Next
         Dim tables As New List(Of String)
@@ -330,7 +331,7 @@ Module Program
         w.Write(CUShort(cols.Count))
         For Each c As Column In cols
             w.Write(0)
-            w.Write(CUShort(1 Or If(c.IsIdentity, &H10, If(c.IsExpression, 0, 4))))
+            w.Write(CUShort(1 Or If(c.IsIdentity, &H10, If(c.IsExpression, 0, 8))))
             Select Case c.Kind
                 Case "int" : w.Write(New Byte() {&H26, CByte(c.Size)})
                 Case "bit" : w.Write(New Byte() {&H68, 1})

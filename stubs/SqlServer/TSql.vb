@@ -7,7 +7,7 @@ Module TSql
         New String() {"\bN'", "'"},
         New String() {"\[?int\]?\s+IDENTITY\s*\(\s*1\s*,\s*1\s*\)(\s*NOT\s+NULL)?(\s*PRIMARY\s+KEY)?", "INTEGER PRIMARY KEY AUTOINCREMENT"},
         New String() {"\)\s*ON\s+\[PRIMARY\]", ")"},
-        New String() {"\bsysObjects\b", "(SELECT name, 'U' AS xtype FROM sqlite_master WHERE type = 'table')"}
+        New String() {"\bsysObjects\b", "(SELECT name, 'U' AS xtype FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%')"}
     }
 
     Function Translate(ByVal sql As String) As String

@@ -1,0 +1,84 @@
+' Test helpers: each test starts on a fresh stand-in database (the base class drops every table and
+' runs the library's script), plain SQL with parameters, and answers to the library's message boxes.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public MustInherit Class TestDb
+    Public Shared ReadOnly ConnectionString As String = "Data Source=127.0.0.1," &
+        If(Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_PORT"), "14330") & ";User ID=sa;Password=x"
+
+    Protected Sub New()
+        clsSQLConnection.sConnectionString = ConnectionString
+        For Each row As DataRow In Table("SELECT name FROM sysObjects WHERE xtype = 'U'").Rows
+            Exec("DROP TABLE [" & row(0).ToString & "]")
+        Next
+        Exec(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CreateDatabase.sql")))
+    End Sub
+
+    ''' <summary>Server 1 "Recorder 1" with card 1 (CardNum 1) and channels 1 "Reception" and 2 "Sales".</summary>
+    Public Shared Sub AddRecorder()
+        Exec("INSERT INTO OfflineRecordServers (ServerName, IsActive) VALUES (@p0, 1)", "Recorder 1")
+        Exec("INSERT INTO OfflineCard (RecordServerID, CardNum, Name, iActive) VALUES (1, 1, @p0, 1)", "Card 1")
+        Exec("INSERT INTO OfflineChannel (RecordServerID, CardID, ChannelNum, Name, FaxDetection, FaxDecoding) VALUES (1, 1, 1, @p0, 0, 0)", "Reception")
+        Exec("INSERT INTO OfflineChannel (RecordServerID, CardID, ChannelNum, Name, FaxDetection, FaxDecoding) VALUES (1, 1, 2, @p0, 0, 0)", "Sales")
+    End Sub
+
+    Private Shared Function Command(ByVal sql As String, ByVal values As Object()) As SqlCommand
+        Dim cmd As New SqlCommand(sql, New SqlConnection(ConnectionString))
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, values(i))
+        Next
+        cmd.Connection.Open()
+        Return cmd
+    End Function
+
+    Public Shared Function Exec(ByVal sql As String, ByVal ParamArray values As Object()) As Integer
+        Using cmd As SqlCommand = Command(sql, values)
+            Exec = cmd.ExecuteNonQuery()
+            cmd.Connection.Close()
+        End Using
+    End Function
+
+    Public Shared Function Scalar(ByVal sql As String, ByVal ParamArray values As Object()) As Object
+        Using cmd As SqlCommand = Command(sql, values)
+            Scalar = cmd.ExecuteScalar()
+            cmd.Connection.Close()
+        End Using
+    End Function
+
+    Public Shared Function Table(ByVal sql As String, ByVal ParamArray values As Object()) As DataTable
+        Table = New DataTable
+        Using cmd As SqlCommand = Command(sql, values)
+            Call New SqlDataAdapter(cmd).Fill(Table)
+            cmd.Connection.Close()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Runs the action, answering each message box that it shows as a person would, and returns
+    ''' how many boxes it showed.
+    ''' </summary>
+    Public Shared Function Answer(ByVal result As DialogResult, ByVal action As Action) As Integer
+        Dim answered As New HashSet(Of Form)
+        Dim finished As Boolean = False
+        Dim watcher As New Threading.Thread(
+            Sub()
+                While Not finished
+                    Try
+                        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+                            If box.Visible AndAlso answered.Add(box) Then box.BeginInvoke(Sub() box.DialogResult = result)
+                        Next
+                    Catch ex As InvalidOperationException
+                    End Try
+                    Threading.Thread.Sleep(50)
+                End While
+            End Sub)
+        watcher.Start()
+        Try
+            action()
+        Finally
+            finished = True
+            watcher.Join()
+        End Try
+        Return answered.Count
+    End Function
+End Class
