@@ -60,19 +60,24 @@ Module TSql
 
     ''' <summary>The T-SQL functions len, charindex, stuff and str.</summary>
     Sub AddFunctions(ByVal db As SqliteConnection)
-        db.CreateFunction(Of Object, Object)("len", Function(s) If(IsDBNull(s), s, CObj(CStr(s).TrimEnd(" "c).Length)))
-        db.CreateFunction(Of String, Object, Object)("charindex", Function(find, s) If(IsDBNull(s), s, CObj(CStr(s).IndexOf(find, StringComparison.OrdinalIgnoreCase) + 1)))
+        db.CreateFunction(Of Object, Object)("len", Function(s) If(IsNull(s), Nothing, CObj(CStr(s).TrimEnd(" "c).Length)))
+        db.CreateFunction(Of String, Object, Object)("charindex", Function(find, s) If(IsNull(s), Nothing, CObj(CStr(s).IndexOf(find, StringComparison.OrdinalIgnoreCase) + 1)))
         db.CreateFunction(Of Object, Integer, Integer, String, Object)("stuff",
             Function(s, start, length, insert)
-                If IsDBNull(s) OrElse start < 1 OrElse start > CStr(s).Length Then Return DBNull.Value
+                If IsNull(s) OrElse start < 1 OrElse start > CStr(s).Length Then Return Nothing
                 Dim text As String = CStr(s)
                 Return text.Substring(0, start - 1) & insert & text.Substring(Math.Min(text.Length, start - 1 + length))
             End Function)
         db.CreateFunction(Of Object, Integer, Integer, Object)("str",
             Function(x, length, decimals)
-                If IsDBNull(x) Then Return x
+                If IsNull(x) Then Return Nothing
                 Dim text As String = CDbl(x).ToString("F" & decimals, Globalization.CultureInfo.InvariantCulture)
                 Return If(text.Length > length, New String("*"c, length), text.PadLeft(length))
             End Function)
     End Sub
+
+    ''' <summary>SQLite hands a NULL argument to these functions as Nothing.</summary>
+    Private Function IsNull(ByVal v As Object) As Boolean
+        Return v Is Nothing OrElse IsDBNull(v)
+    End Function
 End Module
