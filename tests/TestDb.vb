@@ -22,35 +22,30 @@ Public MustInherit Class TestDb
         Exec("INSERT INTO OfflineChannel (RecordServerID, CardID, ChannelNum, Name, FaxDetection, FaxDecoding) VALUES (1, 1, 2, @p0, 0, 0)", "Sales")
     End Sub
 
-    Private Shared Function Command(ByVal sql As String, ByVal values As Object()) As SqlCommand
-        Dim cmd As New SqlCommand(sql, New SqlConnection(ConnectionString))
-        For i As Integer = 0 To values.Length - 1
-            cmd.Parameters.AddWithValue("@p" & i, values(i))
-        Next
-        cmd.Connection.Open()
-        Return cmd
+    Private Shared Function Run(Of T)(ByVal sql As String, ByVal values As Object(), ByVal work As Func(Of SqlCommand, T)) As T
+        Using con As New SqlConnection(ConnectionString), cmd As New SqlCommand(sql, con)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            con.Open()
+            Return work(cmd)
+        End Using
     End Function
 
     Public Shared Function Exec(ByVal sql As String, ByVal ParamArray values As Object()) As Integer
-        Using cmd As SqlCommand = Command(sql, values)
-            Exec = cmd.ExecuteNonQuery()
-            cmd.Connection.Close()
-        End Using
+        Return Run(sql, values, Function(cmd) cmd.ExecuteNonQuery())
     End Function
 
     Public Shared Function Scalar(ByVal sql As String, ByVal ParamArray values As Object()) As Object
-        Using cmd As SqlCommand = Command(sql, values)
-            Scalar = cmd.ExecuteScalar()
-            cmd.Connection.Close()
-        End Using
+        Return Run(sql, values, Function(cmd) cmd.ExecuteScalar())
     End Function
 
     Public Shared Function Table(ByVal sql As String, ByVal ParamArray values As Object()) As DataTable
-        Table = New DataTable
-        Using cmd As SqlCommand = Command(sql, values)
-            Call New SqlDataAdapter(cmd).Fill(Table)
-            cmd.Connection.Close()
-        End Using
+        Return Run(sql, values, Function(cmd)
+                                    Dim result As New DataTable
+                                    Call New SqlDataAdapter(cmd).Fill(result)
+                                    Return result
+                                End Function)
     End Function
 
     ''' <summary>

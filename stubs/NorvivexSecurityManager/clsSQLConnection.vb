@@ -1,6 +1,5 @@
 ' Stand-in for clsSQLConnection of the maker's security library NorvivexSecurityManager, which is
 ' not available here. It does the real work: it opens connections on its shared connection string.
-Imports System.Data.SqlClient
 
 Public Class clsSQLConnection
     Public Shared sConnectionString As String = ""
