@@ -237,7 +237,6 @@ Module Program
     ''' SELECT, then DONE (DONEINPROC under RPC) with the row count; ERROR at the first failure.
     ''' </summary>
     Private Sub Execute(ByVal w As BinaryWriter, ByVal sql As String, ByVal pars As List(Of SqliteParameter), ByVal rpc As Boolean, ByVal session As Session)
-        If Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_LOG") IsNot Nothing Then Console.Error.WriteLine(sql)
         Dim token As Byte = If(rpc, CByte(&HFF), CByte(&HFD))
         Dim failed As Boolean = False
         Try
