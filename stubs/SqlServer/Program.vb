@@ -197,8 +197,8 @@ Module Program
                     Case 4 : Return CLng(BitConverter.ToInt32(b, 0))
                     Case Else : Return BitConverter.ToInt64(b, 0)
                 End Select
-            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
-                Dim text As Boolean = type <> &HA5 AndAlso type <> &HAD
+            Case &HE7, &HA5
+                Dim text As Boolean = type = &HE7
                 Dim max As Integer = r.ReadUInt16()
                 If text Then r.ReadBytes(5)
                 Dim b As Byte()
@@ -209,15 +209,7 @@ Module Program
                     b = If(n = &HFFFF, Nothing, r.ReadBytes(n))
                 End If
                 If b Is Nothing OrElse Not text Then Return b
-                Return If(type = &HE7 OrElse type = &HEF, Encoding.Unicode, Encoding.Latin1).GetString(b)
-            Case &H22, &H23, &H63
-                r.ReadInt32()
-                If type <> &H22 Then r.ReadBytes(5)
-                Dim n As Integer = r.ReadInt32()
-                If n = -1 Then Return Nothing
-                Dim b As Byte() = r.ReadBytes(n)
-                If type = &H22 Then Return b
-                Return If(type = &H63, Encoding.Unicode, Encoding.Latin1).GetString(b)
+                Return Encoding.Unicode.GetString(b)
         End Select
         Throw New NotSupportedException("The SQL Server stand-in does not take parameters of TDS type " & type)
     End Function
