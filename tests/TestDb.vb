@@ -50,30 +50,20 @@ Public MustInherit Class TestDb
 
     ''' <summary>
     ''' Runs the action, answering each message box that it shows as a person would, and returns
-    ''' how many boxes it showed.
+    ''' how many boxes it showed. The answer comes from a timer on this thread, which ticks in the
+    ''' box's own message loop (a second thread that touches the forms races Mono's WinForms).
     ''' </summary>
     Public Shared Function Answer(ByVal result As DialogResult, ByVal action As Action) As Integer
         Dim answered As New HashSet(Of Form)
-        Dim finished As Boolean = False
-        Dim watcher As New Threading.Thread(
-            Sub()
-                While Not finished
-                    Try
-                        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
-                            If box.Visible AndAlso answered.Add(box) Then box.BeginInvoke(Sub() box.DialogResult = result)
-                        Next
-                    Catch ex As InvalidOperationException
-                    End Try
-                    Threading.Thread.Sleep(50)
-                End While
-            End Sub)
-        watcher.Start()
-        Try
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick, Sub()
+                                       For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                           If box.Visible AndAlso answered.Add(box) Then box.DialogResult = result
+                                       Next
+                                   End Sub
+            timer.Start()
             action()
-        Finally
-            finished = True
-            watcher.Join()
-        End Try
+        End Using
         Return answered.Count
     End Function
 End Class
