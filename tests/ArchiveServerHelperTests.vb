@@ -17,6 +17,7 @@ Public Class ArchiveServerHelperTests
         Assert.Equal(1, helper.UpdateScheduler(id, "09:00", "18:00", "4", "day", 6))
         Dim row As DataRow = Table("SELECT * FROM OfflineServiceScheduler").Rows(0)
         Assert.Equal({"2", "09:00", "18:00", "4", "day", "6"}, {row("iServiceId"), row("chStartTime"), row("chStopTime"), row("iWeekDay"), row("chDes"), row("iEditorUserId")}.Select(Function(v) v.ToString))
+        Assert.Equal(-1, helper.AddScheduler(1, "01:00", "02:00", "x", "bad", 5))
         Assert.True(helper.DelScheduler(id))
         Assert.Equal(0, Table("SELECT * FROM OfflineServiceScheduler").Rows.Count)
     End Sub

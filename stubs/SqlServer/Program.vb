@@ -387,9 +387,6 @@ Module Program
             c.Kind = If(TypeOf values(0) Is Long, "int", If(TypeOf values(0) Is Double, "float", If(TypeOf values(0) Is String, "str", "bin")))
             c.Size = 4
         End If
-        If values.Any(Function(v) TypeOf v Is String) AndAlso c.Kind <> "str" AndAlso c.Kind <> "bin" Then
-            If Not values.All(Function(v) IsNumeric(v)) Then c.Kind = "str"
-        End If
         If c.Kind = "int" AndAlso values.Any(Function(v) IsNumeric(v) AndAlso Math.Abs(CDbl(v)) > Integer.MaxValue) Then c.Size = 8
     End Sub
 

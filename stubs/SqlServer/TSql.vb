@@ -6,6 +6,8 @@ Module TSql
         New String() {"(\[dbo\]|\bdbo)\.", ""},
         New String() {"\bN'", "'"},
         New String() {"\[?int\]?\s+IDENTITY\s*\(\s*1\s*,\s*1\s*\)(\s*NOT\s+NULL)?(\s*PRIMARY\s+KEY)?", "INTEGER PRIMARY KEY AUTOINCREMENT"},
+        New String() {"(\[(\w+)\]\s*\[(int|bigint|smallint|bit)\])", "$1 CHECK (typeof([$2]) IN ('integer', 'null'))"},
+        New String() {"(\[(nvarchar|nchar)\]\s*\(\s*\w+\s*\)|\[ntext\])", "$1 COLLATE NOCASE"},
         New String() {"\)\s*ON\s+\[PRIMARY\]", ")"},
         New String() {"\bsysObjects\b", "(SELECT name, 'U' AS xtype FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%')"}
     }
