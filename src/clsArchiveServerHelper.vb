@@ -170,7 +170,7 @@ Public Class clsArchiveServerHelper
                              " , [chStopTime] = @StopTime" & _
                              " , [iWeekDay] = @WeekDay" & _
                              " , [iEditorUserId] =" & iUserId.ToString & _
-                             ",[chLastEditedTime] = '" & Now.ToShortDateString & _
+                             ",[chLastEditedTime] = '" & Now.ToString & _
                              "',[chDes] = @Des" & _
                              " Where iId = @iId"
 

@@ -129,7 +129,7 @@ Public Class clsCallCenterMassage
                     Return callCenterMessage
                 End If
             Catch ex As Exception
-
+                Throw
             Finally
                 If dr Is Nothing OrElse dr.IsClosed Then
                 Else
@@ -137,7 +137,7 @@ Public Class clsCallCenterMassage
                 End If
             End Try
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
     ' Summary:

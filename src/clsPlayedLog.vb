@@ -70,6 +70,7 @@ Public Class clsPlayedLog
             drnew.Close()
             Return sProp
         Catch ex As Exception
+            If drnew IsNot Nothing Then drnew.Close()
             Return ""
         End Try
     End Function
@@ -154,9 +155,7 @@ Public Class clsPlayedLog
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)
-            If sError IsNot Nothing Then
-                sError = ex.Message
-            End If
+            sError = ex.Message
             Return False
         Finally
             Try

@@ -20,7 +20,7 @@ Public Class clsRecorderServers
             com.Parameters.AddWithValue("@CardNum", sCard.ToString)
             Dim res As Object = Nothing
             res = com.ExecuteScalar()
-            If IsDBNull(res) Then
+            If res Is Nothing OrElse IsDBNull(res) Then
                 Return -1
             Else
                 Return res
@@ -36,7 +36,7 @@ Public Class clsRecorderServers
             com.Parameters.AddWithValue("@ServerName", If(sServer, ""))
             Dim res As Object = Nothing
             res = com.ExecuteScalar()
-            If IsDBNull(res) Then
+            If res Is Nothing OrElse IsDBNull(res) Then
                 Return -1
             Else
                 Return res

@@ -16,10 +16,10 @@ Public Class clsSecurityCartabls
     Private m_da As New SqlDataAdapter
     Public Function AddInBL(ByVal iCartableId As Integer, ByVal chNum As String, ByVal chComment As String, ByVal iPercent As Integer, ByVal iId As Integer) As Boolean
 
+        Dim pSql As New clsSQLConnection
+        Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
         Try
 
-            Dim pSql As New clsSQLConnection
-            Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
             If pCmd.Connection Is Nothing Then Return ""
             ' The iId argument fills iUserId. Both timestamps are written as Now.ToString text, so
             ' their format follows the current culture.
@@ -46,15 +46,17 @@ Public Class clsSecurityCartabls
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            If pCmd.Connection Is Nothing = False Then pCmd.Connection.Close()
         End Try
     End Function
     Public Function UpdateInBL(ByVal iId As Integer, ByVal chNum As String, ByVal chComment As String, ByVal iPercent As Integer, ByVal sUserId As String) As Boolean
 
 
+        Dim pSql As New clsSQLConnection
+        Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
         Try
 
-            Dim pSql As New clsSQLConnection
-            Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
             If pCmd.Connection Is Nothing Then Return ""
             ' Only the number, comment, percent, user and edit time change. chCreateTime keeps its
             ' first value.
@@ -73,12 +75,14 @@ Public Class clsSecurityCartabls
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            If pCmd.Connection Is Nothing = False Then pCmd.Connection.Close()
         End Try
     End Function
     Public Function RemoveInBL(ByVal iId As Integer) As Boolean
+        Dim pSql As New clsSQLConnection
+        Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
         Try
-            Dim pSql As New clsSQLConnection
-            Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
             If pCmd.Connection Is Nothing Then Return ""
             pCmd.CommandText = "Delete From [dbo].[OfflineBlackList] " & _
                                "Where iId = " & iId.ToString
@@ -86,6 +90,8 @@ Public Class clsSecurityCartabls
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            If pCmd.Connection Is Nothing = False Then pCmd.Connection.Close()
         End Try
     End Function
     Public Function GetLastCartableSetting(ByVal g As String, ByVal strCallInfoTable As String) As String
@@ -143,6 +149,7 @@ Public Class clsSecurityCartabls
         Catch ex As Exception
             Return False
         Finally
+            pCmd.Connection.Close()
         End Try
 
         ' A logging failure is swallowed, so it never turns a saved update into a failure.

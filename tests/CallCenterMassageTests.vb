@@ -16,6 +16,7 @@ Public Class CallCenterMassageTests
         Assert.Equal("20240320", m.m_sStartDate)
         Assert.Equal("14030101", m.m_sPersianStartDate)
         Assert.Equal("093005", m.m_sStartTime)
+        Assert.ThrowsAny(Of SqlException)(Function() messages.GetMessageInfo(ConnectionString, "SELECT * FROM NoSuchTable"))
     End Sub
 
     <Fact>

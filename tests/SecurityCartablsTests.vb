@@ -6,6 +6,9 @@ Public Class SecurityCartablsTests
 
     <Fact>
     Public Sub BlacklistEntriesAreAddedUpdatedAndRemoved()
+        ' A pool of its own with two connections: GetDTMFDetections keeps one, and each blacklist
+        ' call must give the other back, or the next call cannot connect.
+        clsSQLConnection.sConnectionString = ConnectionString & ";Max Pool Size=2;Connect Timeout=2;Application Name=blacklist"
         Assert.True(folders.AddInBL(3, "0912", "spam", 80, 7))
         Assert.True(folders.AddInBL(4, "0913", "other", 60, 7))
         Dim tb As New DataTable
@@ -19,6 +22,7 @@ Public Class SecurityCartablsTests
         Assert.True(folders.RemoveInBL(id))
         Assert.True(folders.GetDTMFDetections(tb, 3))
         Assert.Equal(0, tb.Rows.Count)
+        Assert.True(folders.RemoveInBL(id))
     End Sub
 
     <Fact>
@@ -67,7 +71,12 @@ Public Class SecurityCartablsTests
         Exec("INSERT INTO OfflineCallInfo (CallID) VALUES ('a')")
         Assert.Equal("|", folders.GetLastCartableSetting("a", "OfflineCallInfo"))
         Dim updated As String = Nothing
-        Assert.True(folders.AddToCartable("a", "3||5|3", updated, "OfflineCallInfo"))
+        ' A pool of its own with two connections: the log takes both, and a box tells of one that
+        ' the update kept.
+        clsSQLConnection.sConnectionString = ConnectionString & ";Max Pool Size=2;Connect Timeout=2;Application Name=folders"
+        Dim added As Boolean
+        Assert.Equal(0, Answer(DialogResult.OK, Sub() added = folders.AddToCartable("a", "3||5|3", updated, "OfflineCallInfo")))
+        Assert.True(added)
         Assert.Equal("|3|5|", updated)
         Assert.Equal("|3|5|", folders.GetLastCartableSetting("a", "OfflineCallInfo"))
         Dim log As DataTable = Table("SELECT CallId, iType FROM tblPlayLog")
