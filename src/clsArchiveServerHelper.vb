@@ -247,10 +247,10 @@ Public Class clsArchiveServerHelper
                 Dim dOne As New Date(Now.Year, Now.Month, Now.Day, iTVSHour, iTVSMin, iTVSSec)
                 Dim dSecond As New Date(Now.Year, Now.Month, Now.Day, iCCHour, iCCMin, iCCSec)
 
-                Dim iDiff As TimeSpan = dSecond - dOne
+                Dim tsDiff As TimeSpan = dSecond - dOne
 
 
-                Return CInt(Math.Abs(iDiff.TotalSeconds))
+                Return CInt(Math.Abs(tsDiff.TotalSeconds))
 
             End If
 
@@ -454,7 +454,7 @@ Public Class clsArchiveServerHelper
     Public Function GetTA() As Array
         Dim reader As SqlDataReader = Nothing
         Dim sSQL As String = "SELECT  * from tblCentralizerSetting "
-        Dim dwAnswer As New DataSet
+        Dim dsAnswer As New DataSet
 
         Dim bConfig(1) As Boolean
         bConfig(0) = False
@@ -523,7 +523,7 @@ Public Class clsArchiveServerHelper
     End Function
     Public Function GetTable(ByVal sTableName As String, ByVal type As enmSettingTableType, Optional ByVal sAdditional As String = "") As DataSet
         Dim sSQL As String = "SELECT * from " & sTableName & " " & sAdditional
-        Dim dwAnswer As New DataSet
+        Dim dsAnswer As New DataSet
         Dim bIsFilled As Boolean = False
         Try
             m_con = m_sql.SimpleConnectToDB(m_con)
@@ -531,27 +531,27 @@ Public Class clsArchiveServerHelper
                 Case enmSettingTableType.CallcenterMsgFormat
                     daCallcenterMsgFormat = New SqlDataAdapter(sSQL, m_con)
                     cmbCallcenterMsgFormat = New SqlCommandBuilder(daCallcenterMsgFormat)
-                    daCallcenterMsgFormat.Fill(dwAnswer)
+                    daCallcenterMsgFormat.Fill(dsAnswer)
                 Case enmSettingTableType.CallcenterMsgFilter
                     daCallCenterMsgFilter = New SqlDataAdapter(sSQL, m_con)
                     cmbCallCenterMsgFilter = New SqlCommandBuilder(daCallCenterMsgFilter)
-                    daCallCenterMsgFilter.Fill(dwAnswer)
+                    daCallCenterMsgFilter.Fill(dsAnswer)
                 Case enmSettingTableType.OfflineChannel
                     daOfflineChannel = New SqlDataAdapter(sSQL, m_con)
                     cmbOfflineChannel = New SqlCommandBuilder(daOfflineChannel)
-                    daOfflineChannel.Fill(dwAnswer)
+                    daOfflineChannel.Fill(dsAnswer)
                 Case enmSettingTableType.OfflineServiceScheduler_Archive
                     daOfflineServiceScheduler = New SqlDataAdapter(sSQL, m_con)
                     cmbOfflineServiceScheduler = New SqlCommandBuilder(daOfflineServiceScheduler)
-                    daOfflineServiceScheduler.Fill(dwAnswer)
+                    daOfflineServiceScheduler.Fill(dsAnswer)
                 Case enmSettingTableType.OfflineServiceScheduler_Offline
                     daOfflineServiceScheduler = New SqlDataAdapter(sSQL, m_con)
                     cmbOfflineServiceScheduler = New SqlCommandBuilder(daOfflineServiceScheduler)
-                    daOfflineServiceScheduler.Fill(dwAnswer)
+                    daOfflineServiceScheduler.Fill(dsAnswer)
                 Case Else
                     daOfflineRecordServer = New SqlDataAdapter(sSQL, m_con)
                     cmbOfflineRecordServer = New SqlCommandBuilder(daOfflineRecordServer)
-                    daOfflineRecordServer.Fill(dwAnswer)
+                    daOfflineRecordServer.Fill(dsAnswer)
             End Select
             bIsFilled = True
         Catch ex As Exception
@@ -563,31 +563,31 @@ Public Class clsArchiveServerHelper
         End Try
         If (bIsFilled) Then
             If (type = enmSettingTableType.CallcenterMsgFormat) Then
-                dtCallcenterMsgFormat = dwAnswer
+                dtCallcenterMsgFormat = dsAnswer
             ElseIf (type = enmSettingTableType.CallcenterMsgFilter) Then
-                dtCallCenterMsgFilter = dwAnswer
+                dtCallCenterMsgFilter = dsAnswer
             ElseIf (type = enmSettingTableType.OfflineChannel) Then
-                dtOfflineChannel = dwAnswer
+                dtOfflineChannel = dsAnswer
             ElseIf (type = enmSettingTableType.OfflineServiceScheduler_Archive) Then
-                dtOfflineServiceScheduler = dwAnswer
+                dtOfflineServiceScheduler = dsAnswer
             ElseIf (type = enmSettingTableType.OfflineServiceScheduler_Offline) Then
-                dtOfflineServiceScheduler = dwAnswer
+                dtOfflineServiceScheduler = dsAnswer
             Else
 
-                dtOfflineRecordServer = dwAnswer
+                dtOfflineRecordServer = dsAnswer
             End If
-            Return dwAnswer
+            Return dsAnswer
         End If
         Return Nothing
     End Function
 
     Public Function DropMorgue(ByVal name As String) As String
         Dim sSQL As String = "Drop Table " + name
-        Dim cmmnd As New SqlCommand(sSQL)
+        Dim command As New SqlCommand(sSQL)
         Try
             m_con = m_sql.SimpleConnectToDB(m_con)
-            cmmnd.Connection = m_con
-            cmmnd.ExecuteNonQuery()
+            command.Connection = m_con
+            command.ExecuteNonQuery()
         Catch ex As Exception
             Return ex.Message
         Finally

@@ -40,21 +40,21 @@ Public Class clsCallCenterMassage
     End Structure
 
     Private Function GetFarsiDate(ByVal o As Object) As Integer
-        Dim sa As Integer
-        Dim u As Integer
-        u = CType(CheckDBNull(o, "SYSTEM.INT32"), Integer)
+        Dim iPersianDate As Integer
+        Dim iDate As Integer
+        iDate = CType(CheckDBNull(o, "SYSTEM.INT32"), Integer)
 
-        If u = 0 Then
+        If iDate = 0 Then
 
             Return 0
         Else
 
             Try
                 Dim pc As New Globalization.PersianCalendar()
-                Dim d As New Date(u \ 10000, u \ 100 Mod 100, u Mod 100)
-                sa = (pc.GetYear(d) * 100 + pc.GetMonth(d)) * 100 + pc.GetDayOfMonth(d)
+                Dim d As New Date(iDate \ 10000, iDate \ 100 Mod 100, iDate Mod 100)
+                iPersianDate = (pc.GetYear(d) * 100 + pc.GetMonth(d)) * 100 + pc.GetDayOfMonth(d)
 
-                Return sa
+                Return iPersianDate
             Catch ex As Exception
                 Return 0
 

@@ -25,7 +25,6 @@ Public Class clsGeneralSetting
         Dim sGeneralSetting As String = ""
         Dim sServerName As String = ""
         Dim sServerIP As String = ""
-        Dim sBooleanupdate As String = ""
         Dim bUseIP As Boolean = False
 
         Dim sAuto As String = ""
@@ -47,13 +46,13 @@ Public Class clsGeneralSetting
             If dr.HasRows Then
                 dr.Read()
                 sGeneralSetting += dr("DeleteMinCall") & "|" & dr("ArchivePath") & "|" & dr("ArchiveSize") & "|" & dr("WithAccess") & "|" & dr("WithPlayer") & "|" & dr("CodeMp3") & "|" & dr("MaxSqlRow")
-                sBooleanupdate = ""
+                sServerName = ""
                 sServerIP = ""
                 If IsDBNull(dr("ServerName")) Then
                     sGeneralSetting &= "|"
                 Else
                     sGeneralSetting += ("|" & dr("ServerName"))
-                    sBooleanupdate = "" & dr("ServerName")
+                    sServerName = "" & dr("ServerName")
                 End If
                 If IsDBNull(dr("ServerIP")) Then
                     sGeneralSetting &= "|"
@@ -83,7 +82,7 @@ Public Class clsGeneralSetting
                     If bUseIP = True Then
                         sGeneralSetting &= "|" & sServerIP
                     Else
-                        sGeneralSetting &= "|" & sBooleanupdate
+                        sGeneralSetting &= "|" & sServerName
                     End If
                 End If
                 If IsDBNull(dr("bSaveGDate")) Then
@@ -113,13 +112,13 @@ Public Class clsGeneralSetting
 
         Dim FaxDetectionCount As Integer
         Dim FaxDecodingCount As Integer
-        Dim ChanelCount As Integer
+        Dim ChannelCount As Integer
         Dim cmd As SqlCommand
         Dim o As Object
         Try
             m_cn = m_sql.SimpleConnectToDB(m_cn)
 
-            ChanelCount = 0
+            ChannelCount = 0
             FaxDecodingCount = 0
             FaxDetectionCount = 0
             o = Nothing
@@ -131,7 +130,7 @@ Public Class clsGeneralSetting
                 Return "0|0"
             End If
 
-            ChanelCount = CInt(o)
+            ChannelCount = CInt(o)
 
             cmd.CommandText = "Select COUNT(*) as M FROM dbo.OfflineChannel WHERE [FaxDetection] = 1 "
 
@@ -147,7 +146,7 @@ Public Class clsGeneralSetting
             End If
 
             sGeneralSetting = ""
-            If FaxDetectionCount = ChanelCount Then
+            If FaxDetectionCount = ChannelCount Then
                 sGeneralSetting += "1"
             ElseIf FaxDetectionCount = 0 Then
                 sGeneralSetting += "0"
@@ -155,7 +154,7 @@ Public Class clsGeneralSetting
                 sGeneralSetting += "2"
             End If
             sGeneralSetting += "|"
-            If FaxDecodingCount = ChanelCount Then
+            If FaxDecodingCount = ChannelCount Then
                 sGeneralSetting += "1"
             ElseIf FaxDecodingCount = 0 Then
                 sGeneralSetting += "0"

@@ -118,21 +118,21 @@ Public Class clsPlayedLog
             Return False
         End If
         Dim iType As Integer = type
-        Dim NikName As Object = Nothing
+        Dim NickName As Object = Nothing
 
         Try
             m_command.CommandText = "Select NickName from [user] where id = " + iUserId.ToString
-            NikName = m_command.ExecuteScalar
-            If IsDBNull(NikName) OrElse NikName Is Nothing Then
-                NikName = ""
+            NickName = m_command.ExecuteScalar
+            If IsDBNull(NickName) OrElse NickName Is Nothing Then
+                NickName = ""
             End If
         Catch ex As Exception
 
         End Try
-        If IsDBNull(NikName) OrElse NikName Is Nothing Then
-            NikName = ""
+        If IsDBNull(NickName) OrElse NickName Is Nothing Then
+            NickName = ""
         End If
-        NikName = NikName.ToString.Replace(" ", "")
+        NickName = NickName.ToString.Replace(" ", "")
 
         m_command.Parameters.Clear()
         m_command.CommandText = " Insert Into " + m_stblPlayLog + " ( " +
@@ -146,7 +146,7 @@ Public Class clsPlayedLog
         m_command.Parameters.AddWithValue("@SystemUserName", If(My.User.Name, ""))
         m_command.Parameters.AddWithValue("@IP", GetIp())
         m_command.Parameters.AddWithValue("@CallId", If(CallId, ""))
-        m_command.Parameters.AddWithValue("@UserName", NikName.ToString)
+        m_command.Parameters.AddWithValue("@UserName", NickName.ToString)
 
         Try
             m_command.ExecuteNonQuery()

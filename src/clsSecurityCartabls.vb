@@ -94,14 +94,14 @@ Public Class clsSecurityCartabls
             If pCmd.Connection Is Nothing = False Then pCmd.Connection.Close()
         End Try
     End Function
-    Public Function GetLastCartableSetting(ByVal g As String, ByVal strCallInfoTable As String) As String
+    Public Function GetLastCartableSetting(ByVal sCallId As String, ByVal strCallInfoTable As String) As String
         Dim pSql As New clsSQLConnection
         Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
         If pCmd.Connection Is Nothing Then Return ""
         pCmd.CommandText = "Select " & _
                             " SecurityCartablID " & _
                             "From " & strCallInfoTable & "  Where CallID = @CallID"
-        pCmd.Parameters.AddWithValue("@CallID", g.ToString())
+        pCmd.Parameters.AddWithValue("@CallID", sCallId.ToString())
         Dim dr As SqlDataReader = Nothing
         Try
             ' With CloseConnection, closing the reader also closes the connection.
@@ -120,32 +120,32 @@ Public Class clsSecurityCartabls
             If pCmd.Connection Is Nothing = False Then pCmd.Connection.Close()
         End Try
     End Function
-    Public Function AddToCartable(ByVal g As String, ByVal sCartableID As String, ByRef sUpdateID As String, ByVal strCallInfoTable As String) As Boolean
+    Public Function AddToCartable(ByVal sCallId As String, ByVal sCartableID As String, ByRef sUpdateID As String, ByVal strCallInfoTable As String) As Boolean
         Dim pSql As New clsSQLConnection
         sUpdateID = ""
         Dim pCmd As New SqlCommand("", pSql.SimpleConnectToDB)
         If pCmd.Connection Is Nothing Then Return False
-        Dim sAllCArtable As String = "|"
-        If sAllCArtable.Length = 0 Then Return False
+        Dim sAllCartable As String = "|"
+        If sAllCartable.Length = 0 Then Return False
         ' Builds a "|"-delimited list that starts and ends with "|" and skips empty and repeated
         ' IDs. For example "3||5|3" gives "|3|5|". The stored list is replaced with this one, not
         ' merged with the old value.
         Dim arCartableID() As String = sCartableID.Split("|")
         For i As Integer = 0 To arCartableID.Length - 1
             ' Matching on "|" + id + "|" keeps ID 1 from matching inside "|12|".
-            If arCartableID(i).Length > 0 AndAlso (sAllCArtable.Contains("|" + arCartableID(i) + "|") = False) Then
-                sAllCArtable &= arCartableID(i) + "|"
+            If arCartableID(i).Length > 0 AndAlso (sAllCartable.Contains("|" + arCartableID(i) + "|") = False) Then
+                sAllCartable &= arCartableID(i) + "|"
             End If
         Next
         pCmd.CommandText = "Update " & strCallInfoTable & " " & _
                                         "set SecurityCartablID = @Cartabls " & _
                                         " Where CallID = @CallID"
-        pCmd.Parameters.AddWithValue("@Cartabls", sAllCArtable)
-        pCmd.Parameters.AddWithValue("@CallID", g.ToString())
+        pCmd.Parameters.AddWithValue("@Cartabls", sAllCartable)
+        pCmd.Parameters.AddWithValue("@CallID", sCallId.ToString())
         Try
             pCmd.ExecuteNonQuery()
             AddToCartable = True
-            sUpdateID = sAllCArtable
+            sUpdateID = sAllCartable
         Catch ex As Exception
             Return False
         Finally
@@ -155,7 +155,7 @@ Public Class clsSecurityCartabls
         ' A logging failure is swallowed, so it never turns a saved update into a failure.
         Try
             Dim cPlayed As New clsPlayedLog
-            cPlayed.AddLog(0, g, False, clsPlayedLog.CallInfoActionType.Cartable)
+            cPlayed.AddLog(0, sCallId, False, clsPlayedLog.CallInfoActionType.Cartable)
         Catch ex As Exception
 
         End Try
@@ -507,18 +507,18 @@ Public Class clsSecurityCartabls
     ''' Reverses SetUTF8. The stored text is turned back into its code page 1256 bytes, which are
     ''' then read as UTF-8. Any value written through SetUTF8 must be read through this function.
     ''' </summary>
-    Function GetUTF8(ByVal wa As String) As String
+    Function GetUTF8(ByVal sText As String) As String
         Dim bytes() As Byte
-        bytes = System.Text.Encoding.GetEncoding(1256).GetBytes(wa)
+        bytes = System.Text.Encoding.GetEncoding(1256).GetBytes(sText)
         Return System.Text.Encoding.UTF8.GetString(bytes)
     End Function
     ''' <summary>
     ''' The UTF-8 bytes of the text are reinterpreted as code page 1256 characters before storage.
     ''' Only GetUTF8 restores the original text.
     ''' </summary>
-    Function SetUTF8(ByVal wa As String) As String
+    Function SetUTF8(ByVal sText As String) As String
         Dim bytes() As Byte
-        bytes = System.Text.UTF8Encoding.UTF8.GetBytes(wa)
+        bytes = System.Text.UTF8Encoding.UTF8.GetBytes(sText)
         Return System.Text.Encoding.GetEncoding(1256).GetString(bytes)
     End Function
 End Class
