@@ -454,8 +454,6 @@ Public Class clsArchiveServerHelper
     Public Function GetTA() As Array
         Dim reader As SqlDataReader = Nothing
         Dim sSQL As String = "SELECT  * from tblCentralizerSetting "
-        Dim dsAnswer As New DataSet
-
         Dim bConfig(1) As Boolean
         bConfig(0) = False
         bConfig(1) = False

@@ -42,7 +42,7 @@ Public Class clsCallCenterMassage
     Private Function GetFarsiDate(ByVal o As Object) As Integer
         Dim iPersianDate As Integer
         Dim iDate As Integer
-        iDate = CType(CheckDBNull(o, "SYSTEM.INT32"), Integer)
+        iDate = CheckDBNull(o, "SYSTEM.INT32")
 
         If iDate = 0 Then
 
@@ -71,7 +71,7 @@ Public Class clsCallCenterMassage
         If Not IsDBNull(o) Then
             Return o
         End If
-        sTypeName = TargetType.ToString.ToUpper()
+        sTypeName = TargetType.ToUpper()
         If sTypeName = "SYSTEM.INT32" Then Return 0
         If sTypeName = "SYSTEM.BOOL" Then Return False
         If sTypeName = "SYSTEM.STRING" Then Return ""

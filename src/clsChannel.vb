@@ -17,15 +17,10 @@ Public Class clsChannel
         Try
 
             Dim da As New SqlDataAdapter
-            Dim dr As SqlDataReader
-            Dim sQuery As String
             Dim dtMain As New DataTable
-            Dim dtGlobal As New DataTable
 
             m_con = m_sql.SimpleConnectToDB(m_con)
 
-            sQuery = ""
-            dr = Nothing
             If m_cmd Is Nothing Then
                 m_cmd = New SqlCommand("", m_con)
             End If
@@ -37,7 +32,6 @@ Public Class clsChannel
 
 
             da.SelectCommand = m_cmd
-            dtMain = New DataTable
             dtMain.Clear()
             da.Fill(dtMain)
             Return dtMain
@@ -54,15 +48,10 @@ Public Class clsChannel
         Try
 
             Dim da As New SqlDataAdapter
-            Dim dr As SqlDataReader
-            Dim sQuery As String
             Dim dtMain As New DataTable
-            Dim dtGlobal As New DataTable
 
             m_con = m_sql.SimpleConnectToDB(m_con)
 
-            sQuery = ""
-            dr = Nothing
             If m_cmd Is Nothing Then
                 m_cmd = New SqlCommand("", m_con)
             End If

@@ -27,7 +27,6 @@ Public Class clsGeneralSetting
         Dim sServerIP As String = ""
         Dim bUseIP As Boolean = False
 
-        Dim sAuto As String = ""
         Try
             m_cn = m_sql.SimpleConnectToDB(m_cn)
 
@@ -77,7 +76,6 @@ Public Class clsGeneralSetting
                     sGeneralSetting &= "|False"
                 Else
                     sGeneralSetting &= "|" & dr("bUseIP").ToString
-                    bUseIP = False
                     bUseIP = dr("bUseIP")
                     If bUseIP = True Then
                         sGeneralSetting &= "|" & sServerIP
@@ -121,7 +119,6 @@ Public Class clsGeneralSetting
             ChannelCount = 0
             FaxDecodingCount = 0
             FaxDetectionCount = 0
-            o = Nothing
             cmd = New SqlCommand("Select COUNT(*) as M FROM  dbo.OfflineChannel ", m_cn)
 
             o = cmd.ExecuteScalar()
@@ -267,7 +264,6 @@ Public Class clsGeneralSetting
     Public Sub New()
         ' Summary:
         ' it is ojected from Connection Control Class 
-        m_sql = New clsSQLConnection()
         m_sql = New clsSQLConnection()
     End Sub
 

@@ -18,8 +18,7 @@ Public Class clsRecorderServers
 
             Dim com As New SqlCommand("SELECT CardID FROM [OfflineCard] WHERE [RecordServerID] = " + sServerId.ToString + " AND CardNum = @CardNum", m_con)
             com.Parameters.AddWithValue("@CardNum", sCard.ToString)
-            Dim res As Object = Nothing
-            res = com.ExecuteScalar()
+            Dim res As Object = com.ExecuteScalar()
             If res Is Nothing OrElse IsDBNull(res) Then
                 Return -1
             Else
@@ -34,8 +33,7 @@ Public Class clsRecorderServers
 
             Dim com As New SqlCommand("SELECT ServerID FROM [OfflineRecordServers] WHERE [ServerName] = @ServerName", m_con)
             com.Parameters.AddWithValue("@ServerName", If(sServer, ""))
-            Dim res As Object = Nothing
-            res = com.ExecuteScalar()
+            Dim res As Object = com.ExecuteScalar()
             If res Is Nothing OrElse IsDBNull(res) Then
                 Return -1
             Else

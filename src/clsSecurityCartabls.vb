@@ -169,8 +169,7 @@ Public Class clsSecurityCartabls
             ' The user must confirm with Yes. Any other answer, or an empty ID, deletes nothing
             ' and returns False.
             If iID.Length > 0 Then
-                Dim res As MsgBoxResult = MsgBoxResult.Cancel
-                res = MsgBox("آیا برای پاک کردن این کارتابل مطمئن هستید؟", MsgBoxStyle.YesNo)
+                Dim res As MsgBoxResult = MsgBox("آیا برای پاک کردن این کارتابل مطمئن هستید؟", MsgBoxStyle.YesNo)
                 If res <> MsgBoxResult.Yes Then Return False
                 m_command.CommandText = "DELETE FROM SecurityCartable  WHERE ID = @ID"
                 m_command.Parameters.Clear()
@@ -184,10 +183,8 @@ Public Class clsSecurityCartabls
 
             ' Converting to Integer and back means only digits go into the SQL built below. A
             ' non-numeric ID throws here.
-            Dim iTmp As Integer
-            iTmp = CInt(iID)
-            iID = iTmp.ToString
-            m_command.CommandText = "Delete From OfflineBlackList Where iCartableId = " & iID.ToString
+            iID = CInt(iID).ToString
+            m_command.CommandText = "Delete From OfflineBlackList Where iCartableId = " & iID
             m_command.ExecuteNonQuery()
 
             ' Two statements in one batch. The first sets to NULL any list shorter than 4
@@ -438,10 +435,6 @@ Public Class clsSecurityCartabls
     End Function
     Public Function AddOrEditOneCartable(ByRef iId As String, ByVal sCartableName As String, ByVal sDTMFCode As String, ByVal sColor As String, ByVal sComment As String) As Boolean
         Try
-            Dim da As New SqlDataAdapter
-
-            Dim dt As New DataTable
-
             m_con = m_sql.SimpleConnectToDB(m_con)
             m_command.Connection = m_con
 

@@ -322,7 +322,6 @@ Public Class clstblClientSetting
    " Where iUserId = " & iUserId.ToString
             da.SelectCommand = m_command
             tb = New DataTable()
-            tb.Clear()
             da.Fill(tb)
             ' First load for this user. Default() plus Save inserts a row because iId is still 0,
             ' and Insert reads the new iId back.
