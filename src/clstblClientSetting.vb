@@ -73,9 +73,9 @@ Public Class clstblClientSetting
     ''' </summary>
     Public Sub [Default]()
         iLanguage = Farsi
-        iShowIconWindow = 10
+        iShowIconWindow = enmIconType.All
         iTimeAdjustMode = 2
-        iLogMode = 2
+        iLogMode = enmLogState.Mediume
         bAlarmingNewRecord = False
         bDecodeFsk = True
         bAutoRun = False
@@ -88,7 +88,7 @@ Public Class clstblClientSetting
         ' Load turns a stored 1 into -1 (True converted to Short).
         bShowInactiveCards = 0
         chAdvanced = ""
-        iIconwindonMode = 0
+        iIconwindonMode = enmIconWindowMode.Default
         strCallInfoTable = "OfflineCallInfo"
         strShowingElement = ""
         strColumnsWidth = ""

@@ -22,7 +22,7 @@ Public Class ClientSettingTests
 
     <Fact>
     Public Sub DefaultResetsTheStoredFields()
-        Dim settings As New clstblClientSetting With {.iLanguage = clstblClientSetting.English, .iLogMode = 3, .iVolume = 40}
+        Dim settings As New clstblClientSetting With {.iLanguage = clstblClientSetting.English, .iLogMode = clstblClientSetting.enmLogState.high, .iVolume = 40}
         settings.Default()
         Assert.Equal({"Farsi", "2", "40", "OfflineCallInfo"}, {settings.iLanguage, settings.iLogMode.ToString, settings.iVolume.ToString, settings.strCallInfoTable})
     End Sub
